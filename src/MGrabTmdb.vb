@@ -34,7 +34,7 @@ Module MGrabTmdb
         ' The first pass covers only the top folder. Each loose file is moved into its own
         ' "00-<title>-<name>" folder, and files already in subfolders are left where they are.
         ' File.Move throws if the target exists.
-        strFiles = (From strExt In Einst.FileExtensions From strFile In Directory.GetFiles(strDir, strExt, SearchOption.TopDirectoryOnly) Order By strFile).ToArray
+        strFiles = (From strExt In Einst.FileExtensions From strFile In Directory.GetFiles(strDir, strExt, SearchOption.TopDirectoryOnly) Order By strFile Select strFile).ToArray
 
         For Each strFile As String In strFiles
             Dim strNewDir As String = Path.Combine(strDir, "00-" & My.Application.Info.Title & "-" & Path.GetFileNameWithoutExtension(strFile))
@@ -44,7 +44,7 @@ Module MGrabTmdb
 
         ' The second pass is recursive, so it finds both the files just moved and those in earlier
         ' folders. A file that matches two patterns is listed twice.
-        strFiles = (From strExt In Einst.FileExtensions From strFile In Directory.GetFiles(strDir, strExt, SearchOption.AllDirectories) Order By strFile).ToArray
+        strFiles = (From strExt In Einst.FileExtensions From strFile In Directory.GetFiles(strDir, strExt, SearchOption.AllDirectories) Order By strFile Select strFile).ToArray
         Status(strFiles.Count.ToString & " file(s) found", True)
 
         Dim intCount As Integer = 1
@@ -127,9 +127,9 @@ Module MGrabTmdb
 
                     ' Inside this block Download_Images is already true, so Fanart.tv is queried
                     ' whenever images are downloaded.
-                    If Einst.Download_Images Or doRefresh.Images Or Not FanartExist(Path.GetDirectoryName(strFile)) Then
+                    If Einst.Download_Images Or doRefresh.Images Or Not mGrab_Fanart.FanartExist(Path.GetDirectoryName(strFile)) Then
                         Status("Searching on Fanart.tv...", True)
-                        GetFanart_Movie(fm.IdImdb, Path.GetDirectoryName(strFile), strLang)
+                        mGrab_Fanart.GetFanart_Movie(fm.IdImdb, Path.GetDirectoryName(strFile), strLang)
                     End If
                 End If
                 '#End Region
@@ -263,7 +263,7 @@ Module MGrabTmdb
         If File.Exists(Path.Combine(strPfad, Einst.FileBackdrop.Replace("{movie}", Path.GetFileNameWithoutExtension(strFile)))) Then fDoAbfrage = False
         If File.Exists(Path.Combine(strPfad, Einst.FileCover.Replace("{movie}", Path.GetFileNameWithoutExtension(strFile)))) Then fDoAbfrage = False
         If File.Exists(strNfoFile) Then fDoAbfrage = False
-        If FanartExist(strPfad) Then fDoAbfrage = False
+        If mGrab_Fanart.FanartExist(strPfad) Then fDoAbfrage = False
 
         If doRefresh.NFO Then fDoAbfrage = True
         If Einst.Download_Images Then fDoAbfrage = True
@@ -555,7 +555,7 @@ Module MGrabTmdb
 
         strNfo &= "</movie>"
 
-        MKVTag.Movie = SetMKVTag(movie, mFile_MKV_Tags.eType.Movies, mFile_MKV_Tags.eTarget_types.MOVIE_EPISODE_CONCERT)
+        MKVTag.Movie = mFile_MKV_Tags.SetMKVTag(movie, mFile_MKV_Tags.eType.Movies, mFile_MKV_Tags.eTarget_types.MOVIE_EPISODE_CONCERT)
 
         Return strNfo
     End Function

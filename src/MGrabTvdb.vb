@@ -179,9 +179,9 @@ Module MGrabTvdb
                     If Einst.ImageTvShowFanart Then tvdb_DownloadImage(DrGetValue(dr, "fanart"), TvSerie.Folder, "fanart")
                     If Einst.ImageTvShowPoster Then tvdb_DownloadImage(DrGetValue(dr, "poster"), TvSerie.Folder, "poster")
                     If Einst.ImageTvShowBanner Then tvdb_DownloadImage(DrGetValue(dr, "banner"), TvSerie.Folder, "banner")
-                    If Einst.Download_Images Or Not FanartExist(Path.GetDirectoryName(TvSerie.Folder)) Then
+                    If Einst.Download_Images Or Not mGrab_Fanart.FanartExist(Path.GetDirectoryName(TvSerie.Folder)) Then
                         Status("Searching on Fanart.tv for TV-Serie...", True)
-                        GetFanart_Series(se.IdTvdb, TvSerie.Folder, strLang)
+                        mGrab_Fanart.GetFanart_Series(se.IdTvdb, TvSerie.Folder, strLang)
                     End If
                 End If
             Next
@@ -276,7 +276,7 @@ Module MGrabTvdb
                         If Einst.Download_Images Or doRefresh.Images Then
                             Stat.ToDo = "IMAGES"
                             Status("Searching on Fanart.tv for Season...", True)
-                            GetFanart_Series_Season(se.IdTvdb, Path.GetDirectoryName(strFile), strLang, strSeason)
+                            mGrab_Fanart.GetFanart_Series_Season(se.IdTvdb, Path.GetDirectoryName(strFile), strLang, strSeason)
                         End If
                         Season = strSeason
                     End If
@@ -460,10 +460,10 @@ Module MGrabTvdb
 
         If isSeason Then
             ' The season tag is replaced for each show, while episode tags are appended.
-            MKVTag.Season = SetMKVTag(se, eType.Season, eTarget_types.COLLECTION)
-            MKVTag.Season &= SetMKVTag(se, eType.Season, eTarget_types.SEASON_SEQUEL_VOLUME)
+            MKVTag.Season = mFile_MKV_Tags.SetMKVTag(se, mFile_MKV_Tags.eType.Season, mFile_MKV_Tags.eTarget_types.COLLECTION)
+            MKVTag.Season &= mFile_MKV_Tags.SetMKVTag(se, mFile_MKV_Tags.eType.Season, mFile_MKV_Tags.eTarget_types.SEASON_SEQUEL_VOLUME)
         Else
-            MKVTag.Episode &= SetMKVTag(se, eType.Episode, eTarget_types.MOVIE_EPISODE_CONCERT)
+            MKVTag.Episode &= mFile_MKV_Tags.SetMKVTag(se, mFile_MKV_Tags.eType.Episode, mFile_MKV_Tags.eTarget_types.MOVIE_EPISODE_CONCERT)
         End If
 
         Return strTemp

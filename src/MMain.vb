@@ -36,6 +36,8 @@ Module MMain
         Dim Folder As String
         Dim Refresh As String
         Dim ToolBox As String
+        Dim Tag_Remove As Boolean
+        Dim Tag_Refresh As String
     End Structure
 
     Public SCli As New StructCli
@@ -276,7 +278,7 @@ Module MMain
             Return strReturn
         End If
 
-        If Not bolSetMKVTag Then
+        If Not mFile_MKV_Tags.bolSetMKVTag Then
             strTree = strTree.ToLower
         End If
 
