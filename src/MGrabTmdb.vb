@@ -223,11 +223,12 @@ Module MGrabTmdb
             strNfoFile = Path.Combine(Path.GetDirectoryName(strFile), Path.GetFileNameWithoutExtension(strFile) & Path.GetExtension(strNfoFile))
             If File.Exists(strNfoFile) Then MKVTag.Files_Movie.Add(strNfoFile)
 
-            ' Attachments are repointed by file name into the renamed video's folder, so every
-            ' attachment must live in that folder.
+            ' Attachments and chapters are repointed by file name into the renamed video's folder,
+            ' so every attachment must live in that folder.
             For intFile As Integer = 0 To MKVTag.Files_Movie.Count - 1
                 MKVTag.Files_Movie(intFile) = Path.Combine(Path.GetDirectoryName(strFile), Path.GetFileName(MKVTag.Files_Movie(intFile)))
             Next
+            If MKVTag.File_Movie_Chapter <> "" Then MKVTag.File_Movie_Chapter = Path.Combine(Path.GetDirectoryName(strFile), Path.GetFileName(MKVTag.File_Movie_Chapter))
             '#End Region
 
             '#Region "MKV-Tags schreiben"

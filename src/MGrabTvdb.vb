@@ -46,11 +46,12 @@ Module MGrabTvdb
 
         If loSerien_Ordner.Count = 0 Then Exit Sub
 
-        ' Season folders, e.g. "...\Season 1", are never treated as shows.
-        loSerien_Ordner = loSerien_Ordner.ToArray.Where(Function(strDir) Not IgnoreFolder(strDir)).Where(Function(strDir) Not strDir.ToLower.Contains("\" & Einst.FolderSeason.ToLower & " ")).ToList
+        ' Season folders, e.g. "<show>/Staffel 1" with "/" the system's separator, are never
+        ' treated as shows.
+        loSerien_Ordner = loSerien_Ordner.ToArray.Where(Function(strDir) Not IgnoreFolder(strDir)).Where(Function(strDir) Not strDir.ToLower.Contains(Path.DirectorySeparatorChar & Einst.FolderSeason.ToLower & " ")).ToList
         ' When no subfolder holds videos, the chosen folder itself is taken as the show, unless it
         ' is a season folder.
-        If loSerien_Ordner.Count = 0 AndAlso Not strFolder.ToLower.Contains("\" & Einst.FolderSeason.ToLower & " ") Then loSerien_Ordner.Add(strFolder)
+        If loSerien_Ordner.Count = 0 AndAlso Not strFolder.ToLower.Contains(Path.DirectorySeparatorChar & Einst.FolderSeason.ToLower & " ") Then loSerien_Ordner.Add(strFolder)
 
         Status(loSerien_Ordner.Count.ToString & " found", True)
 
@@ -61,7 +62,7 @@ Module MGrabTvdb
         Stat.OnePercent = 100 / loSerien_Ordner.Count
         For Each TvFolder As String In loSerien_Ordner
             ' The folder's last path segment is the search name for the show.
-            TvSerie.Name = TvFolder.Substring(TvFolder.LastIndexOf("\", StringComparison.Ordinal) + 1)
+            TvSerie.Name = TvFolder.Substring(TvFolder.LastIndexOf(Path.DirectorySeparatorChar) + 1)
             ' The private GetSeries overload reads TvSerie.Folder, so these fields must be set
             ' before it is called.
             TvSerie.Folder = TvFolder
@@ -529,8 +530,8 @@ Module MGrabTvdb
 
                 Dim Episode As New cEpisodes_Missing
                 Episode.Number = CInt(strEpisode)
-                ' Episodes are appended in arrival order. CheckMissingEpisodes treats the first
-                ' and last items as the lowest and highest numbers.
+                ' Episodes are appended in arrival order; CheckMissingEpisodes looks for the
+                ' lowest and highest numbers itself.
                 s.Episode.Add(Episode)
                 Exit For
             End If
@@ -553,9 +554,9 @@ Module MGrabTvdb
 
         Dim strEpisodeMissing As String = ""
         For Each s As cSeason_Missing In Series.Season
-            ' Only gaps between the first and last recorded episode are reported. Episodes 2, 3
+            ' Only gaps between the lowest and highest recorded episode are reported. Episodes 2, 3
             ' and 5 report 4, but never 1 or 6.
-            For i_episode As Integer = s.Episode.Item(0).Number To s.Episode.Item(s.Episode.Count - 1).Number
+            For i_episode As Integer = s.Episode.Min(Function(e) e.Number) To s.Episode.Max(Function(e) e.Number)
                 Dim FileExist As Boolean = False
                 For Each se As cEpisodes_Missing In s.Episode
                     If se.Number = i_episode Then FileExist = True

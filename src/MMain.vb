@@ -233,7 +233,7 @@ Module MMain
     End Sub
 
     ''' <summary>
-    ''' Each comma-separated part becomes its own element at indent 2; Nothing yields "".
+    ''' Each comma- or pipe-separated part becomes its own element at indent 2; Nothing yields "".
     ''' </summary>
     Public Function Split4Xml(ByVal strTree As String, ByVal objValues As Object) As String
         Dim strXml As String = ""
@@ -241,7 +241,7 @@ Module MMain
         If Not IsNothing(objValues) Then
             Dim strSplit() As String = objValues.ToString.Split(","c)
             For Each strSplitSingle As String In strSplit
-                strXml &= SetXml(2, strTree, strSplitSingle.Trim)
+                strXml &= SetXml(2, strTree, strSplitSingle.Trim, True)
             Next
         End If
 
@@ -508,10 +508,10 @@ Module MMain
         If strParts.Any(Function(strPart) strPart.StartsWith(".")) Then
             Return True
         End If
-        ' Entries match as substrings after a backslash, ignoring case, so "metadata" also ignores
-        ' "\metadata2". An empty entry, e.g. after a trailing semicolon, matches every path that
-        ' contains a backslash.
-        If Einst.FolderIgnore.Split(";"c).Any(Function(strPart) strDir.ToLower.Contains("\" & strPart.ToLower)) Then
+        ' Entries match as substrings after a path separator, ignoring case, so "metadata" also
+        ' ignores "/metadata2". An empty entry, e.g. after a trailing semicolon, matches every path
+        ' that contains a separator.
+        If Einst.FolderIgnore.Split(";"c).Any(Function(strPart) strDir.ToLower.Contains(Path.DirectorySeparatorChar & strPart.ToLower)) Then
             Return True
         End If
 
@@ -774,7 +774,8 @@ Module MMain
             ' 4000x2000 into 1920x1080 gives r = 1.852 and 2160x1080, while 3840x2160 gives
             ' exactly 1920x1080.
             nbm = New Bitmap(CInt(bm.Width / r), CInt(bm.Height / r))
-            nbm.SetResolution(bm.HorizontalResolution, bm.VerticalResolution)
+            ' libgdiplus reads 0 dpi from a JPEG without a density, and SetResolution refuses 0.
+            If bm.HorizontalResolution > 0 AndAlso bm.VerticalResolution > 0 Then nbm.SetResolution(bm.HorizontalResolution, bm.VerticalResolution)
 
             With Graphics.FromImage(nbm)
                 .InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
@@ -785,7 +786,8 @@ Module MMain
         Else
 
             nbm = New Bitmap(bm.Width, bm.Height)
-            nbm.SetResolution(bm.HorizontalResolution, bm.VerticalResolution)
+            ' libgdiplus reads 0 dpi from a JPEG without a density, and SetResolution refuses 0.
+            If bm.HorizontalResolution > 0 AndAlso bm.VerticalResolution > 0 Then nbm.SetResolution(bm.HorizontalResolution, bm.VerticalResolution)
 
             With Graphics.FromImage(nbm)
                 .InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic

@@ -77,9 +77,10 @@ Module mFile_Rename
                     Dim sSubFolder As String = ""
                     If dirNew.IndexOf("\", StringComparison.Ordinal) > -1 Then
                         ' The new folder is placed beside the current one; only the last pattern
-                        ' segment names the files.
-                        sSubFolder = Path.Combine(sFolder.Substring(0, sFolder.LastIndexOf("\", StringComparison.Ordinal)), CheckFileFolder(Path.GetDirectoryName(dirNew)))
-                        dirNew = CheckFileFolder(dirNew.Substring(dirNew.LastIndexOf(Path.DirectorySeparatorChar) + 1))
+                        ' segment names the files. The pattern's "\" separates its folders on every
+                        ' system.
+                        sSubFolder = Path.Combine(sFolder.Substring(0, sFolder.LastIndexOf(Path.DirectorySeparatorChar)), CheckFileFolder(dirNew.Substring(0, dirNew.LastIndexOf("\", StringComparison.Ordinal))))
+                        dirNew = CheckFileFolder(dirNew.Substring(dirNew.LastIndexOf("\", StringComparison.Ordinal) + 1))
                     End If
                     ' Computed before any move, so this path is returned even if the moves fail.
                     tF = Path.Combine(sFolder, dirNew & Path.GetExtension(strFile))

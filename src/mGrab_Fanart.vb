@@ -100,8 +100,8 @@ Module mGrab_Fanart
                                     If CInt(DrGetValue(dr, "season")) = CInt(strSeason) Then
                                         strReturn = DrGetValue(dr, "url")
                                     End If
-                                Case DrGetValue(dr, "season") = "all" And strReturn = "" 'See if there is an all image, but dont ovveride a specific season.
-                                    strReturn = DrGetValue(dr, "url")
+                                Case Else 'See if there is an all image, but dont ovveride a specific season.
+                                    If DrGetValue(dr, "season") = "all" And strReturn = "" Then strReturn = DrGetValue(dr, "url")
                             End Select
                         End If
                     Next
