@@ -79,7 +79,7 @@ Friend Module mFile_MKV_Tags
                 txt &= SetMKVTag_Simple(var, typ, eSegment.SUMMARY)
                 txt &= SetMKVTag_Simple(var, typ, eSegment.LAW_RATING)
             ' SetMKVTag_Simple has no movie case for TVDB or NETWORK. For Movies those entries
-            ' carry a Name without a String.
+            ' are left out.
             Case eTarget_types.COLLECTION
                 txt &= SetMKVTag_Simple(var, typ, eSegment.TITLE)
                 txt &= SetMKVTag_Simple(var, typ, eSegment.TVDB)
@@ -93,8 +93,8 @@ Friend Module mFile_MKV_Tags
         Return txt
     End Function
     ''' <summary>
-    ''' A segment with no matching case still produces a Simple with Name and language but no
-    ''' String.
+    ''' A segment with no matching case or an empty value yields "", since mkvpropedit refuses a
+    ''' Simple without a String.
     ''' </summary>
     Private Function SetMKVTag_Simple(var As Object, typ As eType, Segment As eSegment) As String
         Dim txt As String = ""
@@ -132,6 +132,7 @@ Friend Module mFile_MKV_Tags
                     Case eSegment.SUMMARY : txt &= SetXml(6, "String", m.Beschreibung, False)
                 End Select
         End Select
+        If txt.IndexOf("<String>", StringComparison.Ordinal) = -1 Then Return ""
         ' "und" marks the language as undetermined. DefaultLanguage 1 flags the entry as the
         ' default.
         txt &= SetXml(6, "TagLanguage", "und", False)
