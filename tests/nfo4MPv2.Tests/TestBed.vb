@@ -155,6 +155,17 @@ Public Module Prog
         SetFields(einst, pairs)
     End Sub
 
+    ''' <summary>Sets fields of MMain.SCli, the command line as the program read it.</summary>
+    Public Sub CommandLine(ParamArray pairs() As Object)
+        Dim field As FieldInfo = Asm.GetType("nfo4MPv2.MMain").GetField("SCli")
+        ' Held as ValueType, since Visual Basic copies a boxed structure held as Object.
+        Dim cli As ValueType = CType(field.GetValue(Nothing), ValueType)
+        For i As Integer = 0 To pairs.Length - 1 Step 2
+            cli.GetType.GetField(CStr(pairs(i))).SetValue(cli, pairs(i + 1))
+        Next
+        field.SetValue(Nothing, cli)
+    End Sub
+
     ''' <summary>A new instance of one of the program's classes, with fields given as name, value.</summary>
     Public Function NewObject(typeName As String, ParamArray pairs() As Object) As Object
         Return SetFields(Activator.CreateInstance(Asm.GetType("nfo4MPv2." & typeName), True), pairs)
