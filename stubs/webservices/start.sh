@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Sets up the stand-in web services (Server.vb) and starts them in the background on
 # 127.0.0.1:${STUB_PORT:-18080}: builds the server if need be, makes a test CA and a certificate for
-# api.themoviedb.org with openssl, has Mono trust the CA (cert-sync --user) and waits until the
+# api.themoviedb.org with openssl (the CA named anew each time, so that Mono's store takes it), has
+# Mono trust the CA (cert-sync --user) and waits until the
 # port answers. The program reaches it through http_proxy=http://127.0.0.1:<port>.
 # The log of every request served is state/server.log.
 set -e
@@ -13,7 +14,7 @@ exe=$here/bin/Debug/WebServices.exe
 [ -f "$exe" ] || dotnet build "$here/WebServices.vbproj" -nologo -v q >&2
 cd "$state"
 if [ ! -f server.pfx ]; then
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=nfo4MPv2 test CA" \
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=nfo4MPv2 test CA $(date +%s%N)" \
     -addext basicConstraints=critical,CA:TRUE -addext keyUsage=critical,keyCertSign,cRLSign \
     -keyout ca.key -out ca.crt 2>/dev/null
   openssl req -newkey rsa:2048 -nodes -subj "/CN=api.themoviedb.org" -keyout server.key -out server.csr 2>/dev/null
