@@ -119,6 +119,11 @@ int WritePrivateProfileString(const char *section, const char *key, const char *
     }
     k = find_key(&ls, s, key, &end);
     if (k >= 0) {
+        /* The key keeps the spelling it has in the file. */
+        char name[4096];
+        const char *eq = strchr(ls.line[k], '=');
+        trim(ls.line[k], eq - ls.line[k], name, sizeof name);
+        snprintf(entry, sizeof entry, "%s=%s", name, value ? value : "");
         free(ls.line[k]);
         ls.line[k] = strdup(entry);
     } else {
