@@ -1,4 +1,5 @@
 ''' <summary>The movie scan (--Type:TMDB), its chapters and its rename.</summary>
+<Collection("Program state")>
 Public Class MovieTests
 
     <Fact>

@@ -1,6 +1,7 @@
 Imports System.Text.RegularExpressions
 
 ''' <summary>Refresh modes, ToolBox progress, image resize and the error log.</summary>
+<Collection("Program state")>
 Public Class RunModeTests
 
     <Fact>

@@ -1,4 +1,5 @@
 ''' <summary>The series scan (--Type:TVDB), its missing-episodes export and the episode rename.</summary>
+<Collection("Program state")>
 Public Class SeriesTests
 
     Private Shared Function ShowBed() As TestBed

@@ -1,6 +1,7 @@
 Imports System.Text.RegularExpressions
 
 ''' <summary>MKV tagging through MKVToolNix after the scans.</summary>
+<Collection("Program state")>
 Public Class TaggingTests
 
     Private Shared Function Identify(file As String) As String

@@ -135,7 +135,10 @@ Public Class TestBed
     End Function
 End Class
 
-''' <summary>The program's own members, called in this process through reflection.</summary>
+''' <summary>
+''' The program's own members, called in this process through reflection. The program keeps its
+''' state in modules, so the classes whose tests call them share the collection "Program state".
+''' </summary>
 Public Module Prog
     Public ReadOnly Asm As Assembly = Assembly.LoadFrom(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "nfo4MPv2.exe"))
 
