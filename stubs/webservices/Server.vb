@@ -158,7 +158,7 @@ Public Module Server
         Return If(value Is Nothing, "", value.Value)
     End Function
 
-    ''' <summary>Each query word must stand in the title; "&amp;year=" must match the release year.</summary>
+    ''' <summary>True when each word of the query stands in the title, whatever the case.</summary>
     Private Function Matches(title As String, query As String) As Boolean
         If title = "" Then Return False
         Dim words = query.ToLower.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
