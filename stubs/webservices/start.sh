@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # Sets up the stand-in web services (Server.vb) and starts them in the background on
-# 127.0.0.1:${STUB_PORT:-18080}: builds the server if need be, makes a test CA and a certificate for
+# 127.0.0.1:${STUB_PORT:-18080} unless it answers there already: builds the server, makes a test CA and a certificate for
 # api.themoviedb.org with openssl (the CA named anew each time, so that Mono's store takes it), has
 # Mono trust the CA (cert-sync --user) and waits until the port answers. The program reaches it
 # through http_proxy=http://127.0.0.1:<port>.
@@ -11,7 +11,6 @@ port=${STUB_PORT:-18080}
 state=$here/state
 mkdir -p "$state"
 exe=$here/bin/Debug/WebServices.exe
-[ -f "$exe" ] || dotnet build "$here/WebServices.vbproj" -nologo -v q >&2
 cd "$state"
 if [ ! -f server.pfx ]; then
   openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=nfo4MPv2 test CA $(date +%s%N)" \
@@ -26,6 +25,7 @@ if [ ! -f server.pfx ]; then
 fi
 cert-sync --quiet --user ca.crt >/dev/null
 if ! (exec 3<>/dev/tcp/127.0.0.1/$port) 2>/dev/null; then
+  dotnet build "$here/WebServices.vbproj" -nologo -v q >&2
   nohup mono "$exe" "$port" "$here/catalogue.xml" "$state/server.pfx" >> "$state/server.log" 2>&1 &
   for i in $(seq 1 100); do
     (exec 3<>/dev/tcp/127.0.0.1/$port) 2>/dev/null && break
