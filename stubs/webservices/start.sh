@@ -1,9 +1,9 @@
 #!/usr/bin/env bash
 # Sets up the stand-in web services (Server.vb) and starts them in the background on
-# 127.0.0.1:${STUB_PORT:-18080} unless it answers there already: builds the server, makes a test CA and a certificate for
-# api.themoviedb.org with openssl (the CA named anew each time, so that Mono's store takes it), has
-# Mono trust the CA (cert-sync --user) and waits until the port answers. The program reaches it
-# through http_proxy=http://127.0.0.1:<port>.
+# 127.0.0.1:${STUB_PORT:-18080}: makes a test CA and a certificate for api.themoviedb.org with
+# openssl (the CA named anew each time, so that Mono's store takes it) and has Mono trust the CA
+# (cert-sync --user); unless the port answers already, it builds and starts the server and waits
+# for it. The program reaches it through http_proxy=http://127.0.0.1:<port>.
 # The log of every request served is state/server.log.
 set -e
 here=$(cd "$(dirname "$0")" && pwd)
