@@ -78,7 +78,7 @@ Public Class TaggingTests
         Assert.Contains("<TargetTypeValue>50</TargetTypeValue>", movieXml)
         For Each simple As String In {"DATE_RELEASED</Name>" & vbCrLf & "      <String>2015", "TITLE</Name>" & vbCrLf & "      <String>Sternenflug",
                                       "IMDB</Name>" & vbCrLf & "      <String>tt1000001", "TMDB</Name>" & vbCrLf & "      <String>1001"}
-            Assert.Contains(simple, movieXml.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf))
+            Assert.Contains(simple, movieXml)
         Next
         Assert.DoesNotContain("LAW_RATING", movieXml)
 
