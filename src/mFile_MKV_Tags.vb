@@ -265,8 +265,8 @@ Friend Module mFile_MKV_Tags
                 End Try
             End If
             System.IO.File.Delete(MKVTag_File)
-            Stat.Typ = strStatus
         End If
+        Stat.Typ = strStatus
     End Sub
     ''' <summary>
     ''' strRemove must be lower case, because only the list entries are lowered; ".JPG" never

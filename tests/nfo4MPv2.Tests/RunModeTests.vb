@@ -34,12 +34,14 @@ Public Class RunModeTests
 
     <Fact>
     Public Sub ToolBoxPrintsMachineReadableProgressLines()
-        Dim bed As New TestBed
+        ' With tagging on, the unmatched first movie gets no tags; the next one's lines still say TMDB.
+        Dim bed As New TestBed(tagging:=True)
         bed.MakeMkv("Sternenflug (2015).mkv")
-        bed.MakeMkv("Silent Harbor (2018).mkv")
+        bed.MakeMkv("Aaa Gibtsnicht.mkv")
         Dim lines As String() = bed.Scan("TMDB", "--ToolBox:True").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(l) l.Trim).Where(Function(l) l <> "").ToArray
         Assert.All(lines, Sub(l) Assert.Matches("^#\|[A-Z]* - [A-Z ]*\|[^|]*\|\d\d,\d\d\|\d\d:\d\d:\d\d\|(\d\d:\d\d:\d\d)?\|$", l))
-        Assert.Contains(lines, Function(l) l.StartsWith("#|TMDB - GRABBING|Silent Harbor (2018)|00,00|"))
+        Assert.Contains(lines, Function(l) l.StartsWith("#|TMDB - GRABBING|Aaa Gibtsnicht|00,00|"))
+        Assert.DoesNotContain(lines, Function(l) l.Contains("|Sternenflug (2015)|") AndAlso Not l.StartsWith("#|TMDB - "))
         Assert.Contains(lines, Function(l) Regex.IsMatch(l, "^#\|TMDB - GRABBING\|Sternenflug \(2015\)\|50,00\|\d\d:\d\d:\d\d\|\d\d:\d\d:\d\d\|$"))
     End Sub
 
