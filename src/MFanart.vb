@@ -78,8 +78,8 @@ Module MFanart
                 For Each l As String In strLang.Split("|"c)
                     For Each dr As DataRow In dtSearch.Rows
                         ' Seasons are compared as integers, so a season value of "01" matches a
-                        ' requested "1".
-                        If DrGetValue(dr, "lang").ToLower = l.ToLower AndAlso CInt(DrGetValue(dr, "season")) = CInt(strSeason) Then
+                        ' requested "1"; a row for "all" seasons or without one is passed over.
+                        If DrGetValue(dr, "lang").ToLower = l.ToLower AndAlso IsNumeric(DrGetValue(dr, "season")) AndAlso CInt(DrGetValue(dr, "season")) = CInt(strSeason) Then
                             strSeasonUrl = DrGetValue(dr, "url")
                             Return strSeasonUrl
                         End If
@@ -92,7 +92,7 @@ Module MFanart
 
     Public Function FanartExist(strDir As String) As Boolean
         FanartExist = False
-        If Einst.ImageClearArt = True And Einst.ImageClearLogo = True And Einst.ImageMovieDisc = True Then
+        If Einst.ImageClearArt = False And Einst.ImageClearLogo = False And Einst.ImageMovieDisc = False Then
             FanartExist = True
         End If
         If Einst.ImageClearArt = True AndAlso File.Exists(Path.Combine(strDir, "clearart.png")) = True Then

@@ -18,7 +18,7 @@ Module MGrabTmdb
 
 #Region "Methods"
 
-    Private ReadOnly DatStart As Date = Now
+    Private DatStart As Date = Now
     Private intMovies As Integer = 0
 
     ''' <summary>
@@ -69,15 +69,14 @@ Module MGrabTmdb
         ' it must be set for the current file before either one is called.
         strNfoFile = Path.Combine(Path.GetDirectoryName(strFile), Einst.FileNfo.Replace("{movie}", Path.GetFileNameWithoutExtension(strFile)))
 
-        ' Throttle: once 30 movies are counted and fewer than 10 seconds have passed since the
-        ' module was loaded, sleep for the rest of those 10 seconds. Example: the 30th movie at 4
-        ' s sleeps 6000 ms.
+        ' Throttle: once 30 movies are counted and fewer than 10 seconds have passed since
+        ' DatStart, sleep for the rest of those 10 seconds. Example: the 30th movie at 4 s sleeps
+        ' 6000 ms.
         If intMovies = 30 AndAlso intTime < 10 Then
             Threading.Thread.Sleep((10 - intTime) * 1000)
         End If
-        ' The counter resets only when more than 10 seconds have passed since module load.
-        ' DatStart itself is never reset.
-        If intMovies = 30 AndAlso intTime > 10 Then intMovies = 0
+        ' Then the count and the 10 seconds start anew.
+        If intMovies = 30 Then intMovies = 0 : DatStart = Now
 
         ' Skips the file when backdrop, cover, NFO or Fanart.tv artwork already exist, unless an
         ' NFO refresh or image download is on.
@@ -309,13 +308,15 @@ Module MGrabTmdb
                     End If
 
                     'Kein Treffer..., suche alle Details durch...
+                    ' A single result is taken when the file's title resembles the title or the
+                    ' original title in its details.
                     If dt.Rows.Count = 1 Then
                         Dim dsTmp As DataSet = Xml2Ds(JSon2Xml(WebRequest2("https://api.themoviedb.org/3/movie/$id$?api_key=YOUR_TMDB_API_KEY&language=$LANG$&include_image_language=$LANG$,null&append_to_response=releases,credits,images".Replace("$id$", DrGetValue(dr, "id")).Replace("$LANG$", strLang))))
 
-                        For Each tablename As DataTable In ds.Tables
+                        For Each tablename As DataTable In If(dsTmp, New DataSet).Tables
                             Select Case tablename.TableName.ToLower
                                 Case "objects"
-                                    If Vergleichen(DtGetValue(dt, "title", 0), strTitel) > 75 Or Vergleichen(DtGetValue(dt, "title", 0), strTitel) > 75 Then
+                                    If Vergleichen(DtGetValue(tablename, "title", 0), fm.Titel) > 75 Or Vergleichen(DtGetValue(tablename, "original_title", 0), fm.Titel) > 75 Then
                                         fm = tmdb_GetMovieInfos(strId, strLang, dsTmp)
                                         Exit For
                                     End If
@@ -377,8 +378,8 @@ Module MGrabTmdb
                     fm.Titel = DtGetValue(dt, "title", 0)
                     fm.Sorttitle = fm.Titel
                     fm.IdTmdb = DtGetValue(dt, "id", 0)
-                    ' CDate throws when release_date is empty or not a date.
-                    fm.Jahr = CDate(fm.Veröffentlicht).Year
+                    ' An empty release_date, e.g. of an unreleased film, leaves the year at 0.
+                    If IsDate(fm.Veröffentlicht) Then fm.Jahr = CDate(fm.Veröffentlicht).Year
                     fm.TmdbRating = DtGetValue(dt, "vote_average", 0)
                     fm.TmdbVotes = DtGetValue(dt, "vote_count", 0)
                     '#End Region
@@ -451,17 +452,16 @@ Module MGrabTmdb
         If Not IsNothing(dsTmp) Then
             fm.Titel = DtGetValue(dsTmp.Tables(0), "title", 0)
             ' Splits "Alien [Director's Cut]" into Titel "Alien" and ExtraInfo "Director's Cut",
-            ' which reverses the suffix Create_NFO appends. The character before "[" is dropped,
-            ' so the bracket must follow a space.
+            ' which reverses the suffix Create_NFO appends.
             If fm.Titel.IndexOf("[") > -1 AndAlso fm.Titel.EndsWith("]") Then
                 fm.ExtraInfo = fm.Titel.Substring(fm.Titel.IndexOf("[") + 1)
                 fm.ExtraInfo = fm.ExtraInfo.Substring(0, fm.ExtraInfo.Length - 1).Trim
-                fm.Titel = fm.Titel.Substring(0, fm.Titel.IndexOf("[") - 1).Trim
+                fm.Titel = fm.Titel.Substring(0, fm.Titel.IndexOf("[")).Trim
             End If
             fm.Sorttitle = fm.Titel
         End If
 
-        If fm.Collection <> "" Then
+        If fm.Collection <> "" AndAlso IsDate(fm.Veröffentlicht) Then
             ' Example: collection "X Collection", year 1979, released in May gives "X
             ' Collection1979-05", so films sort by collection and then by release order.
             fm.Sorttitle = fm.Collection & fm.Jahr & "-" & CDate(fm.Veröffentlicht).Month.ToString("00")
@@ -580,12 +580,12 @@ Module MGrabTmdb
         fm.Titel = fm.Titel.Replace(".", " ").Trim
 
         ' Matches a year written as "(dddd)", where "(" is exactly five characters before the end.
-        ' "Alien (1979)" gives Jahr 1979 and Titel "Alien", taken from the raw name before the
-        ' parenthesis.
+        ' "Alien (1979)" gives Jahr 1979 and Titel "Alien", the cleaned title before the
+        ' parenthesis. Four letters in the parentheses give no year.
         If strFilm.EndsWith(")") AndAlso strFilm.LastIndexOf("(", StringComparison.Ordinal) + 6 = strFilm.Length Then
-            fm.Jahr = CInt(strFilm.Substring(strFilm.LastIndexOf("(", StringComparison.Ordinal) + 1, 4))
+            fm.Jahr = CInt(Val(strFilm.Substring(strFilm.LastIndexOf("(", StringComparison.Ordinal) + 1, 4)))
             If fm.Jahr > 0 Then
-                fm.Titel = strFilm.Substring(0, strFilm.LastIndexOf("(", StringComparison.Ordinal)).Trim
+                fm.Titel = fm.Titel.Substring(0, fm.Titel.LastIndexOf("(", StringComparison.Ordinal)).Trim
             Else
                 fm.Jahr = 0
             End If

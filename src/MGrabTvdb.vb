@@ -37,14 +37,14 @@ Module MGrabTvdb
             For Each f As String In loSerien_Dateien
                 ' Keeps only top-level folders that contain at least one matching video file at
                 ' any depth.
-                If f.StartsWith(Dir) Then
+                If f.StartsWith(Dir & Path.DirectorySeparatorChar) Then
                     loSerien_Ordner.Add(Dir)
                     Exit For
                 End If
             Next
         Next
 
-        If loSerien_Ordner.Count = 0 Then Exit Sub
+        If loSerien_Dateien.Count = 0 Then Exit Sub
 
         ' Season folders, e.g. "<show>/Staffel 1" with "/" the system's separator, are never
         ' treated as shows.
@@ -77,11 +77,13 @@ Module MGrabTvdb
                     TvSerie.Id = TVDB_GetID(TvSerie.Name, TvSerie.Language)
                 Else
                     ' An existing tvshow.nfo supplies the id. Val gives 0 for a non-numeric id,
-                    ' which falls back to a name search.
+                    ' which falls back to a name search, as a missing id does.
                     Dim ds As DataSet = Xml2Ds(My.Computer.FileSystem.ReadAllText(Path.Combine(TvFolder, "tvshow.nfo")))
                     If DsCheck(ds, "tvshow", "id") Then
                         TvSerie.Id = Val(ds.Tables("tvshow").Rows(0)("id"))
                         If TvSerie.Id = 0 Then TvSerie.Id = TVDB_GetID(TvSerie.Name, TvSerie.Language)
+                    Else
+                        TvSerie.Id = TVDB_GetID(TvSerie.Name, TvSerie.Language)
                     End If
                 End If
 
@@ -217,9 +219,10 @@ Module MGrabTvdb
 
             Dim Episoden As New List(Of String)
             ' Relies on loSerien_Dateien having been filled by the public GetSeries. The show's
-            ' files are picked by a case-insensitive folder-path prefix.
+            ' files are picked by a case-insensitive folder-path prefix, separator included, so
+            ' "Show" does not take the files of "Show 2".
             For Each f As String In loSerien_Dateien
-                If f.ToLower.StartsWith(TvSerie.Folder.ToLower) Then Episoden.Add(f)
+                If f.ToLower.StartsWith(TvSerie.Folder.ToLower & Path.DirectorySeparatorChar) Then Episoden.Add(f)
             Next
 
             For Each strFile As String In Episoden
@@ -231,12 +234,12 @@ Module MGrabTvdb
                 ' underscore.
                 Dim m As Match = Regex.Match(strName, "S(?<season>\d{1,4})[\s|\.|\-|_]{0,1}[EX](?<episode>\d{1,3}([\s|\.|\-|_]{0,1}[E]\d{1,3})+)|S(?<season>\d{1,4})[\s|\.|\-|_]{0,1}[EX](?<episode>\d{1,3})", RegexOptions.IgnoreCase)
                 If Not m.Success Then
-                    ' Fallback for names ending in a bare number. "Show - 105" becomes "Show - 105
-                    ' S1E05" and "Show_1205" becomes "Show_1205 S12E05". The file is renamed on
-                    ' disk so the pattern below can match it.
+                    ' Fallback for names ending in a bare three- or four-digit number. "Show - 105"
+                    ' becomes "Show - 105 S1E05" and "Show_1205" becomes "Show_1205 S12E05". The
+                    ' file is renamed on disk so the pattern below can match it.
                     Dim strNr As String = strName.Replace("-", " ").Replace("_", " ")
                     strNr = strNr.Substring(strNr.LastIndexOf(" ") + 1)
-                    If IsNumeric(strNr) Then
+                    If IsNumeric(strNr) AndAlso (strNr.Length = 3 Or strNr.Length = 4) Then
                         Dim strEp As String = "E"
                         Dim strSe As String = "S"
                         Select Case strNr.Length
@@ -488,7 +491,7 @@ Module MGrabTvdb
 
     'thetvdb.com sucht gleich in allen sprachen, die Sprache >language< wird als erstes bevorzugt
     Private Function TVDB_GetID(ByVal strFilm As String, ByVal strLang As String) As String
-        Dim dsSerie As DataSet = Xml2Ds(WebRequest2("http://thetvdb.com/api/GetSeries.php?seriesname=$query$&language=".Replace("$query$", strFilm) & strLang))
+        Dim dsSerie As DataSet = Xml2Ds(WebRequest2("http://thetvdb.com/api/GetSeries.php?seriesname=$query$&language=".Replace("$query$", System.Web.HttpUtility.UrlEncode(strFilm)) & strLang))
         If DsCheck(dsSerie, "Series", "") Then
             For Each dr As DataRow In dsSerie.Tables("Series").Rows
                 If DsCheck(dsSerie, "Series", "SeriesName") Then

@@ -90,8 +90,8 @@ Module mGrab_Fanart
             If strSearch.ToLower.IndexOf(dt.TableName.ToLower, StringComparison.Ordinal) > -1 Then
                 ' find requested lang
                 For Each strL As String In strLang.Split("|"c)
-                    ' Unlike GetFanartUrl there is no early return. A later matching row replaces
-                    ' a URL already found, including one found for an earlier language.
+                    ' Within a language a later matching row replaces a URL already found; the
+                    ' first language that gives one wins.
                     For Each dr As DataRow In dt.Rows
                         If DrGetValue(dr, "lang").ToLower = strL.ToLower Then
                             Select Case IsNumeric(DrGetValue(dr, "season"))
@@ -105,6 +105,7 @@ Module mGrab_Fanart
                             End Select
                         End If
                     Next
+                    If strReturn <> "" Then Return strReturn
                 Next
             End If
         Next
@@ -114,7 +115,7 @@ Module mGrab_Fanart
     Public Function FanartExist(strDir As String) As Boolean
         Dim bol1 As Boolean = False
 
-        If Einst.ImageClearArt And Einst.ImageClearLogo And Einst.ImageMovieDisc Then bol1 = True
+        If Not Einst.ImageClearArt And Not Einst.ImageClearLogo And Not Einst.ImageMovieDisc Then bol1 = True
         If Einst.ImageClearArt AndAlso IO.File.Exists(IO.Path.Combine(strDir, "clearart.png")) Then bol1 = True
         If Einst.ImageClearLogo AndAlso IO.File.Exists(IO.Path.Combine(strDir, "clearlogo.png")) Then bol1 = True
         If Einst.ImageMovieDisc AndAlso IO.File.Exists(IO.Path.Combine(strDir, "disc.png")) Then bol1 = True

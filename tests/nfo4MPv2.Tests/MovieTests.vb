@@ -9,6 +9,8 @@ Public Class MovieTests
         bed.MakeMkv("tt1000002 Lieblingsfilm.mkv", language:="eng")
         bed.MakeMkv("Die Brücke (2012) [Extended].mkv")
         bed.MakeMkv("Silent Harbor (2018).mkv")
+        bed.MakeMkv("Zug (2009).mkv")
+        bed.MakeMkv("Ohne Datum.mkv")
         bed.Scan("TMDB")
 
         Dim star As String = bed.Read("Sternenflug (2015)/Sternenflug.nfo")
@@ -31,6 +33,10 @@ Public Class MovieTests
         Assert.Contains("<language>en</language>", train)
         Assert.Contains("<title>Die Brücke [Extended]</title>", bed.Read("Die Brücke [Extended] (2012)/Die Brücke [Extended].nfo"))
         Assert.Contains("<plot>A fishing town keeps its secrets.</plot>", bed.Read("Silent Harbor (2018)/Silent Harbor.nfo"))
+        ' A single search result whose title doesn't resemble the name is not taken.
+        Assert.Contains("00-nfo4MPv2-Zug (2009)/Zug (2009).mkv", bed.Files())
+        ' A movie without a release date is written without a year.
+        Assert.Contains("<title>Ohne Datum</title>", bed.Read("Ohne Datum (0)/Ohne Datum.nfo"))
 
         ' A second run leaves what exists alone.
         File.WriteAllText(Path.Combine(bed.Media, "Nachtzug (2009)", "Nachtzug.nfo"), train & "<!-- kept -->")

@@ -105,7 +105,7 @@ Public Class RunModeTests
     <Fact>
     Public Sub UnhandledErrorsAreLoggedAndOlderLogsRotated()
         Dim bed As New TestBed
-        bed.MakeMkv("Ohne Datum.mkv")
+        bed.SetIni("Download_Images", "vielleicht")
         Dim logs As String = Path.Combine(bed.App, "Log")
         Directory.CreateDirectory(logs)
         File.WriteAllText(Path.Combine(logs, "nfo4MPv2.Error.log"), "current")
@@ -114,8 +114,8 @@ Public Class RunModeTests
         Next
         bed.Scan("TMDB")
         Dim log As String = File.ReadAllText(Path.Combine(logs, "nfo4MPv2.Error.log"))
-        Assert.Contains("Message:    Conversion from string """" to type 'Date' is not valid.", log)
-        Assert.Contains("tmdb_GetMovieInfos", log)
+        Assert.Contains("Message:    Conversion from string ""vielleicht"" to type 'Boolean' is not valid.", log)
+        Assert.Contains("Einstellungen_lesen", log)
         Assert.Equal("current", File.ReadAllText(Path.Combine(logs, "nfo4MPv2.Error.1.log")))
         Assert.Equal("old 1", File.ReadAllText(Path.Combine(logs, "nfo4MPv2.Error.2.log")))
         Assert.Equal("old 3", File.ReadAllText(Path.Combine(logs, "nfo4MPv2.Error.4.log")))

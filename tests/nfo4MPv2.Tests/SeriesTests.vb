@@ -15,6 +15,10 @@ Public Class SeriesTests
     Public Sub SeriesScanWritesShowSeasonAndEpisodeFiles()
         Dim bed As TestBed = ShowBed()
         bed.MakeMkv("Nordlichter/Nordlichter S01E01.mkv")
+        ' A tvshow.nfo without an id is searched by the folder name.
+        File.WriteAllText(Path.Combine(bed.Media, "Nordlichter", "tvshow.nfo"), "<tvshow><title>Nordlichter</title></tvshow>")
+        ' A folder whose name starts with another show's is not part of that show.
+        bed.MakeMkv("Nordlichter Spezial/Nordlichter Spezial S01E02.mkv")
         bed.SetIni("Rename_Files", "False")
         bed.Scan("TVDB")
 
@@ -29,6 +33,9 @@ Public Class SeriesTests
             Assert.Contains("Die Hafenwache/" & f, files)
         Next
         Assert.Contains("<title>Polarnacht</title>", bed.Read("Nordlichter/Nordlichter S01E01.nfo"))
+        Assert.DoesNotContain("Nordlichter Spezial/Nordlichter Spezial S01E02.nfo", files)
+        ' The season banner in the show's language wins over the English one.
+        Assert.Equal(New Drawing.Size(1000, 185), TestBed.ImageSize(Path.Combine(bed.Media, "Die Hafenwache", "Staffel 1", "banner.jpg")))
 
         Dim multi As String = bed.Read("Die Hafenwache/Staffel 1/Die Hafenwache S01E02E03.nfo")
         Assert.Equal(2, multi.Split({"<episodedetails>"}, StringSplitOptions.None).Length - 1)
@@ -73,13 +80,17 @@ Public Class SeriesTests
         bed.MakeMkv("Die Hafenwache/Die Hafenwache S2x02.mkv")
         bed.MakeMkv("Die Hafenwache/Die Hafenwache S01E02-E03.mkv")
         bed.MakeMkv("Die Hafenwache/Die Hafenwache - 0201.mkv")
-        bed.Scan("TVDB")
+        bed.MakeMkv("Die Hafenwache/Die Hafenwache - Folge 12.mkv")
+        ' The show's folder chosen itself, with the episodes right in it.
+        bed.Run("--Type:TVDB", "--Folder:" & Path.Combine(bed.Media, "Die Hafenwache"))
         Assert.Contains("<title>Flut</title>", bed.Read("Die Hafenwache/Die Hafenwache s01.e04.nfo"))
         Assert.Contains("<title>Leuchtfeuer</title>", bed.Read("Die Hafenwache/Die Hafenwache S2x02.nfo"))
         Dim multi As String = bed.Read("Die Hafenwache/Die Hafenwache S01E02-E03.nfo")
         Assert.Contains("<title>Nebel</title>", multi)
         Assert.Contains("<title>Ebbe</title>", multi)
         Assert.Contains("<title>Neue Wache</title>", bed.Read("Die Hafenwache/Die Hafenwache - 0201 S02E01.nfo"))
+        ' A bare number of other than three or four digits is no episode number.
+        Assert.Contains("Die Hafenwache/Die Hafenwache - Folge 12.mkv", bed.Files())
     End Sub
 
     <Fact>

@@ -27,6 +27,13 @@ Public Class StartTests
         Assert.Equal("de", bed.GetIni("Language"))
         Assert.Contains("<plot>Eine Crew bricht zu den Sternen auf.</plot>", bed.Read("Sternenflug (2015)/Sternenflug.nfo"))
 
+        ' Without image downloads a new movie is still found and its .nfo written.
+        bed.SetIni("Download_Images", "False")
+        bed.MakeMkv("Silent Harbor (2018).mkv")
+        bed.Scan("TMDB")
+        Assert.Contains("<title>Silent Harbor</title>", bed.Read("Silent Harbor (2018)/Silent Harbor.nfo"))
+        Assert.DoesNotContain("Silent Harbor (2018)/fanart.jpg", bed.Files())
+
         bed.SetIni("Rename_TVShow", "{showtitle}\S{Season}")
         Dim output As String = bed.Scan("TVDB")
         Assert.Contains("Der Parameter 'Rename_TVShow' in der Einstellungsdatei darf keinen", output)
