@@ -217,15 +217,20 @@ Module MMain
         Status("Downloading: " & Path.GetFileNameWithoutExtension(strFile))
         Download(strWeb, strFile)
 
-        ' Only .jpg, .jpeg and .png files are resized; other types stay as downloaded.
-        If Einst.ImageResize Then
+        ' Only .jpg, .jpeg and .png files are resized; other types stay as downloaded. A failed
+        ' download leaves no file to resize.
+        If Einst.ImageResize AndAlso File.Exists(strFile) Then
             Select Case Path.GetExtension(strFile).ToLower
                 Case ".jpg", ".jpeg"
                     ' ResizeImage disposes the image loaded by Image.FromFile, which releases that
                     ' file's lock; only then can the result be saved over the same path.
-                    SaveJpgWithCompressionSetting(ResizeImage(Image.FromFile(strFile), New Size(Einst.ImageResizeWidth, Einst.ImageResizeHeight)), strFile, Einst.ImageResizeQuality)
+                    Using imgResized As Image = ResizeImage(Image.FromFile(strFile), New Size(Einst.ImageResizeWidth, Einst.ImageResizeHeight))
+                        SaveJpgWithCompressionSetting(imgResized, strFile, Einst.ImageResizeQuality)
+                    End Using
                 Case ".png"
-                    ResizeImage(Image.FromFile(strFile), New Size(Einst.ImageResizeWidth, Einst.ImageResizeHeight)).Save(strFile, Imaging.ImageFormat.Png)
+                    Using imgResized As Image = ResizeImage(Image.FromFile(strFile), New Size(Einst.ImageResizeWidth, Einst.ImageResizeHeight))
+                        imgResized.Save(strFile, Imaging.ImageFormat.Png)
+                    End Using
                 Case Else
             End Select
         End If
@@ -591,9 +596,9 @@ Module MMain
     Public Function DsGetValue(ByVal ds As DataSet, ByVal strTable As String, ByVal strColumn As String, Optional ByVal intRow As Integer = 0) As String
         Dim strValue As String = ""
         If DsCheck(ds, strTable, strColumn) Then
-            ' Rows outside the table yield "".
+            ' Rows outside the table, and a row without this element, yield "".
             If intRow >= 0 AndAlso intRow <= ds.Tables(strTable).Rows.Count - 1 Then
-                strValue = CStr(ds.Tables(strTable).Rows(intRow)(strColumn))
+                If Not IsDBNull(ds.Tables(strTable).Rows(intRow)(strColumn)) Then strValue = CStr(ds.Tables(strTable).Rows(intRow)(strColumn))
             End If
         End If
         Return strValue
@@ -601,9 +606,9 @@ Module MMain
 
     Public Function DrGetValue(ByVal dr As DataRow, ByVal strColumn As String) As String
         Dim strValue As String = ""
-        ' A missing column yields "".
+        ' A missing column, or a row without this element, yields "".
         If dr.Table.Columns.Contains(strColumn) Then
-            strValue = CStr(dr(strColumn))
+            If Not IsDBNull(dr(strColumn)) Then strValue = CStr(dr(strColumn))
         End If
         Return strValue
     End Function
@@ -611,7 +616,7 @@ Module MMain
     Public Function DtGetValue(ByVal dt As DataTable, ByVal strColumn As String, Optional ByVal intRow As Integer = 0) As String
         Dim strValue As String = ""
         If dt.Columns.Contains(strColumn) Then
-            strValue = CStr(dt.Rows(intRow)(strColumn))
+            If Not IsDBNull(dt.Rows(intRow)(strColumn)) Then strValue = CStr(dt.Rows(intRow)(strColumn))
         End If
         Return strValue
     End Function

@@ -356,6 +356,8 @@ Friend Module mFile_MKV_Tags
         ' CR is dropped before splitting on LF, so both Windows and Unix line endings give clean
         ' lines.
         Dim txt() As String = firstProcess.StandardOutput.ReadToEnd.Replace(vbCr, "").ToLower.Split(vbLf)
+        firstProcess.WaitForExit()
+        firstProcess.Close()
 
         For Each t As String In txt
             Select Case True

@@ -5,7 +5,7 @@ Module mFile_Rename
 
     ''' <summary>
     ''' Returns the new path of strFile, or strFile unchanged when renaming is off, no same-named
-    ''' .nfo exists, or the pattern comes out empty.
+    ''' .nfo exists, the pattern comes out empty, or the file could not be moved.
     ''' </summary>
     Public Function Rename(strFile As String, strSchema As String) As String
         Dim tF As String = strFile
@@ -27,7 +27,8 @@ Module mFile_Rename
                         dirNew = strSchema
                         For nCol As Integer = 0 To nDS.Tables("movie").Columns.Count - 1
                             Dim colName As String = nDS.Tables("movie").Columns(nCol).ColumnName
-                            Dim colValue As String = CStr(nDS.Tables("movie").Rows(0).Item(colName))
+                            Dim colValue As String = ""
+                            If Not IsDBNull(nDS.Tables("movie").Rows(0).Item(colName)) Then colValue = CStr(nDS.Tables("movie").Rows(0).Item(colName))
                             dirNew = Regex.Replace(dirNew, "{" & colName & "}", colValue, RegexOptions.IgnoreCase)
                         Next nCol
                     Case DsCheck(nDS, "episodedetails", "")
@@ -37,7 +38,7 @@ Module mFile_Rename
                             Dim colValue As String = ""
                             If Not IsDBNull(nDS.Tables("episodedetails").Rows(0).Item(colName)) Then colValue = CStr(nDS.Tables("episodedetails").Rows(0).Item(colName))
 
-                            If colName.ToLower = "season" Then
+                            If colName.ToLower = "season" AndAlso colValue <> "" Then
                                 ' Season is padded to two digits, e.g. "3" becomes "03".
                                 colValue = Format(CInt(colValue), "00")
                             End If
@@ -60,7 +61,7 @@ Module mFile_Rename
                                 colValue = colValue.Substring(1)
                             Else
                                 If colValue.Length > 2 Then ePre = New String("0"c, colValue.Length)
-                                If colName.ToLower = "episode" Then
+                                If colName.ToLower = "episode" AndAlso colValue <> "" Then
                                     colValue = Format(CInt(colValue), ePre)
                                 End If
                             End If
@@ -81,13 +82,17 @@ Module mFile_Rename
                         ' system.
                         sSubFolder = Path.Combine(sFolder.Substring(0, sFolder.LastIndexOf(Path.DirectorySeparatorChar)), CheckFileFolder(dirNew.Substring(0, dirNew.LastIndexOf("\", StringComparison.Ordinal))))
                         dirNew = CheckFileFolder(dirNew.Substring(dirNew.LastIndexOf("\", StringComparison.Ordinal) + 1))
+                    Else
+                        dirNew = CheckFileFolder(dirNew)
                     End If
-                    ' Computed before any move, so this path is returned even if the moves fail.
                     tF = Path.Combine(sFolder, dirNew & Path.GetExtension(strFile))
                     For Each sfile As String In Directory.GetFiles(sFolder, Path.GetFileNameWithoutExtension(strFile) & ".*")
+                        ' What follows the old name is kept, e.g. "Film.de.srt" becomes
+                        ' "<new>.de.srt".
+                        Dim sRest As String = Path.GetFileName(sfile).Substring(Path.GetFileNameWithoutExtension(strFile).Length)
                         ' Existing targets are skipped, never overwritten; move errors are
                         ' ignored.
-                        If Not File.Exists(Path.Combine(sFolder, dirNew & Path.GetExtension(sfile))) Then
+                        If Not File.Exists(Path.Combine(sFolder, dirNew & sRest)) Then
                             If Not cRenamed Then
                                 stat.ToDo = "RENAMING"
                                 Status("Renaming files...", False)
@@ -95,12 +100,14 @@ Module mFile_Rename
                             End If
                             Try
                                 Dim dirOld As String = sfile
-                                Dim dirNew2 As String = Path.Combine(sFolder, CheckFileFolder(dirNew & Path.GetExtension(sfile)))
+                                Dim dirNew2 As String = Path.Combine(sFolder, CheckFileFolder(dirNew & sRest))
                                 File.Move(dirOld, dirNew2)
                             Catch ex As Exception
                             End Try
                         End If
                     Next
+                    ' A file that could not be moved keeps its old path.
+                    If File.Exists(strFile) Then tF = strFile
                     ' The folder is moved only when the target does not exist yet.
                     If sSubFolder <> "" AndAlso Not Directory.Exists(sSubFolder) Then
                         Try

@@ -205,7 +205,7 @@ Module mMKV_Tags
         If MKVTag.Season <> "" AndAlso MKVTag.Episode <> "" Then MKVPropTag = MKVTag.Season & vbCrLf & MKVTag.Episode
         If MKVTag.Movie <> "" Then MKVPropTag = MKVTag.Movie
 
-        If MKVPropTag = "" Then Exit Sub
+        If MKVPropTag = "" Then Stat.Typ = _sTyp : Exit Sub
 
         MKVPropTag = "<?xml version=""1.0""?>" & vbCrLf & "<!-- <!DOCTYPE Tags SYSTEM ""matroskatags.dtd""> -->" & vbCrLf & "<Tags>" & vbCrLf & MKVPropTag & "</Tags>"
         ' Depends on the three-letter extension checked above: "movie.mkv" gives "movie.xml"
@@ -357,6 +357,7 @@ Module mMKV_Tags
         Do
             Threading.Thread.Sleep(1)
         Loop While Process.HasExited = False
+        Process.Close()
     End Sub
 
     ''' <summary>
@@ -388,6 +389,8 @@ Module mMKV_Tags
         End Try
 
         Dim line As String = Process.StandardOutput.ReadToEnd()
+        Process.WaitForExit()
+        Process.Close()
         ' Output is lowercased, so the returned names are lowercase; CRs are removed so CRLF and
         ' LF output split the same way.
         Dim s As String() = line.Replace(vbCr, "").ToLower.Split(vbLf(0))

@@ -73,12 +73,30 @@ Public Class MovieTests
     Public Sub MovieIsRenamedIntoItsPatternFolder()
         Dim bed As New TestBed
         bed.MakeMkv("Sternenflug (2015).mkv")
+        bed.MakeMkv("Brücke/Die Brücke (2012).mkv")
+        File.WriteAllText(Path.Combine(bed.Media, "Brücke", "Die Brücke (2012).de.srt"), "de")
+        File.WriteAllText(Path.Combine(bed.Media, "Brücke", "Die Brücke (2012).en.srt"), "en")
         bed.SetIni("Rename_Movie", "{year}\{originaltitle} - {title}")
         bed.Scan("TMDB")
         Assert.Contains("2015/Star Flight - Sternenflug.mkv", bed.Files())
         Assert.Contains("2015/Star Flight - Sternenflug.nfo", bed.Files())
         Assert.Contains("2015/backdrop.jpg", bed.Files())
         Assert.False(Directory.Exists(Path.Combine(bed.Media, "00-nfo4MPv2-Sternenflug (2015)")))
+        ' Files beside the movie keep what follows its name.
+        Assert.Equal("de", bed.Read("2012/Die Brücke - Die Brücke.de.srt"))
+        Assert.Equal("en", bed.Read("2012/Die Brücke - Die Brücke.en.srt"))
+    End Sub
+
+    <Fact>
+    Public Sub MovieRenameTakesEmptyFieldsAndReturnsTheCleanedName()
+        Prog.CommandLine("ToolBox", "True")
+        Prog.Settings("RenameFiles", True)
+        Dim dir As String = TestBed.NewFolder()
+        File.WriteAllText(Path.Combine(dir, "a.nfo"), "<movie xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance""><title>Hin/Zurück</title><plot xsi:nil=""true""/></movie>")
+        File.WriteAllText(Path.Combine(dir, "a.mkv"), "")
+        Dim renamed As String = CStr(Prog.Call("mFile_Rename", "Rename", Path.Combine(dir, "a.mkv"), "{title}"))
+        Assert.Equal(Path.Combine(dir, "HinZurück.mkv"), renamed)
+        Assert.True(File.Exists(renamed))
     End Sub
 
     <Fact>

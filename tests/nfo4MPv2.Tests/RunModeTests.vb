@@ -81,6 +81,13 @@ Public Class RunModeTests
         Assert.Equal(New Drawing.Size(2160, 1080), TestBed.ImageSize(Path.Combine(folder, "backdrop.jpg")))
         Assert.Equal(New Drawing.Size(1000, 1500), TestBed.ImageSize(Path.Combine(folder, "cover.jpg")))
         Assert.Equal(New Drawing.Size(1000, 562), TestBed.ImageSize(Path.Combine(folder, "clearart.png")))
+
+        ' A download that fails leaves nothing to resize.
+        Prog.CommandLine("ToolBox", "True")
+        Prog.Settings("Download_Images", True, "ImageResize", True, "ImageResizeWidth", 1920, "ImageResizeHeight", 1080)
+        Dim missing As String = Path.Combine(bed.Dir, "missing.jpg")
+        Prog.Call("MMain", "DownloadImage", "http://localhost:9/missing.jpg", missing)
+        Assert.False(File.Exists(missing))
     End Sub
 
     <Fact>

@@ -97,17 +97,28 @@ Public Class SeriesTests
     Public Sub RenamePadsEpisodesAndJoinsThemWithTheEpisodeChar()
         Prog.CommandLine("ToolBox", "True")
         Prog.Settings("RenameFiles", True, "RenameTvShowEpisodeChar", "x", "FolderSeason", "Staffel")
-        Dim dir As String = Path.Combine(Path.GetTempPath(), "nfo4MPv2-test-" & Guid.NewGuid.ToString("N").Substring(0, 8))
-        Directory.CreateDirectory(dir)
+        Dim dir As String = TestBed.NewFolder()
         Dim episode As String = "<episodedetails><showtitle>Show</showtitle><season>3</season><episode>{0}</episode><title>T{0}</title></episodedetails>"
         File.WriteAllText(Path.Combine(dir, "a.nfo"), String.Format(episode, 5) & String.Format(episode, 6))
         File.WriteAllText(Path.Combine(dir, "b.nfo"), String.Format(episode, 123))
+        File.WriteAllText(Path.Combine(dir, "c.nfo"), "<episodedetails><showtitle>Show</showtitle><season></season><episode>7</episode></episodedetails>")
         File.WriteAllText(Path.Combine(dir, "a.mkv"), "")
         File.WriteAllText(Path.Combine(dir, "b.mkv"), "")
+        File.WriteAllText(Path.Combine(dir, "c.mkv"), "")
         Dim pattern As String = "{showtitle} - S{Season}E{Episode}"
         Assert.Equal(Path.Combine(dir, "Show - S03E05x06.mkv"), Prog.Call("mFile_Rename", "Rename", Path.Combine(dir, "a.mkv"), pattern))
         Assert.Equal(Path.Combine(dir, "Show - S03E123.mkv"), Prog.Call("mFile_Rename", "Rename", Path.Combine(dir, "b.mkv"), pattern))
+        ' An empty season stays empty.
+        Assert.Equal(Path.Combine(dir, "Show - SE07.mkv"), Prog.Call("mFile_Rename", "Rename", Path.Combine(dir, "c.mkv"), pattern))
         Assert.True(File.Exists(Path.Combine(dir, "Show - S03E05x06.nfo")))
+    End Sub
+
+    <Fact>
+    Public Sub ValuesOfARowWithoutTheElementReadEmpty()
+        Dim ds As Object = Prog.Call("MMain", "Xml2Ds", "<Data><Episode><id>1</id><filename>a.jpg</filename></Episode><Episode><id>2</id></Episode></Data>")
+        Assert.Equal("a.jpg", Prog.Call("MMain", "DsGetValue", ds, "Episode", "filename", 0))
+        Assert.Equal("", Prog.Call("MMain", "DsGetValue", ds, "Episode", "filename", 1))
+        Assert.Equal("", Prog.Call("MMain", "DtGetValue", CType(ds, Data.DataSet).Tables("Episode"), "filename", 1))
     End Sub
 
     <Fact>

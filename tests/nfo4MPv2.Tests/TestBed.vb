@@ -19,7 +19,7 @@ Public Class TestBed
 
     Public Sub New(Optional tagging As Boolean = False)
         StartServices()
-        Dir = Path.Combine(Path.GetTempPath(), "nfo4MPv2-test-" & Guid.NewGuid.ToString("N").Substring(0, 8))
+        Dir = NewFolder()
         App = Path.Combine(Dir, "app")
         Media = Path.Combine(Dir, "media")
         Directory.CreateDirectory(App)
@@ -30,6 +30,11 @@ Public Class TestBed
         Run()
         If tagging Then SetIni("MKVToolNix_Path", Path.Combine(Root, "stubs", "mkvtoolnix"))
     End Sub
+
+    ''' <summary>A new empty folder under the system temp folder.</summary>
+    Public Shared Function NewFolder() As String
+        Return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "nfo4MPv2-test-" & Guid.NewGuid.ToString("N").Substring(0, 8))).FullName
+    End Function
 
     Public ReadOnly Property IniFile As String
         Get
