@@ -38,7 +38,8 @@ Public Class RunModeTests
         Dim bed As New TestBed(tagging:=True)
         bed.MakeMkv("Sternenflug (2015).mkv")
         bed.MakeMkv("Aaa Gibtsnicht.mkv")
-        Dim lines As String() = bed.Scan("TMDB", "--ToolBox:True").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(l) l.Trim).Where(Function(l) l <> "").ToArray
+        ' Mono's X11 layer, which the tagging's DoEvents starts, now and then warns on stderr.
+        Dim lines As String() = bed.Scan("TMDB", "--ToolBox:True").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(l) l.Trim).Where(Function(l) l <> "" AndAlso l <> "Could not set X locale modifiers").ToArray
         Assert.All(lines, Sub(l) Assert.Matches("^#\|[A-Z]* - [A-Z ]*\|[^|]*\|\d\d,\d\d\|\d\d:\d\d:\d\d\|(\d\d:\d\d:\d\d)?\|$", l))
         Assert.Contains(lines, Function(l) l.StartsWith("#|TMDB - GRABBING|Aaa Gibtsnicht|00,00|"))
         Assert.DoesNotContain(lines, Function(l) l.Contains("|Sternenflug (2015)|") AndAlso Not l.StartsWith("#|TMDB - "))
