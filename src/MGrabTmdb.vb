@@ -288,8 +288,7 @@ Module MGrabTmdb
             fm = tmdb_GetMovieInfos(strFilmTmp.Substring(resTmp.Index, resTmp.Length), strLang)
             fm.ExtraInfo = strExtraInfo
         Else
-            Dim strUrl As String = "https://api.themoviedb.org/3/search/movie?api_key=YOUR_TMDB_API_KEY&query=$query$&search_type=phrase&language=$LANG$&include_adult=true"
-            Dim ds As DataSet = Xml2Ds(JSon2Xml(WebRequest2(strUrl.Replace("$query$", fm.UrlFindString).Replace("$LANG$", strLang))))
+            Dim ds As DataSet = Xml2Ds(JSon2Xml(WebRequest2(ClsTmdb.FindMovie.Replace("$query$", fm.UrlFindString).Replace("$LANG$", strLang))))
 
             If DsCheck(ds, "results", "") Then
                 Dim dt As DataTable = ds.Tables("results")
@@ -311,7 +310,7 @@ Module MGrabTmdb
                     ' A single result is taken when the file's title resembles the title or the
                     ' original title in its details.
                     If dt.Rows.Count = 1 Then
-                        Dim dsTmp As DataSet = Xml2Ds(JSon2Xml(WebRequest2("https://api.themoviedb.org/3/movie/$id$?api_key=YOUR_TMDB_API_KEY&language=$LANG$&include_image_language=$LANG$,null&append_to_response=releases,credits,images".Replace("$id$", DrGetValue(dr, "id")).Replace("$LANG$", strLang))))
+                        Dim dsTmp As DataSet = Xml2Ds(JSon2Xml(WebRequest2(ClsTmdb.MovieInfo.Replace("$id$", DrGetValue(dr, "id")).Replace("$LANG$", strLang))))
 
                         For Each tablename As DataTable In If(dsTmp, New DataSet).Tables
                             Select Case tablename.TableName.ToLower
@@ -340,7 +339,7 @@ Module MGrabTmdb
     ''' </summary>
     Private Function tmdb_GetMovieInfos(id As String, strLang As String, Optional dsTmp As DataSet = Nothing) As CMovie
         Dim fm As New CMovie
-        Dim ds As DataSet = Xml2Ds(JSon2Xml(WebRequest2("https://api.themoviedb.org/3/movie/$id$?api_key=YOUR_TMDB_API_KEY&language=$LANG$&include_image_language=$LANG$,null&append_to_response=releases,credits,images".Replace("$id$", id).Replace("$LANG$", strLang))))
+        Dim ds As DataSet = Xml2Ds(JSon2Xml(WebRequest2(ClsTmdb.MovieInfo.Replace("$id$", id).Replace("$LANG$", strLang))))
 
         ' Start empty so the Length checks below never see Nothing.
         fm.Images.WebPoster = "" : fm.Images.WebFanart = ""

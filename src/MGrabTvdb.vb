@@ -124,7 +124,7 @@ Module MGrabTvdb
         strPath = strTemp & ".dir"
         If Directory.Exists(strPath) Then Directory.Delete(strPath, True)
 
-        Download("http://thetvdb.com/api/YOUR_TVDB_API_KEY/series/$id$/all/".Replace("$id$", id.ToString) & strLang & ".zip", strTemp)
+        Download(ClsTvdb.GetSerie.Replace("$id$", id.ToString) & strLang & ".zip", strTemp)
         ZipFile.ExtractToDirectory(strTemp, strPath)
         File.Delete(strTemp)
         ' The archive is expected to hold "<language>.xml" and "actors.xml".
@@ -491,7 +491,7 @@ Module MGrabTvdb
 
     'thetvdb.com sucht gleich in allen sprachen, die Sprache >language< wird als erstes bevorzugt
     Private Function TVDB_GetID(ByVal strFilm As String, ByVal strLang As String) As String
-        Dim dsSerie As DataSet = Xml2Ds(WebRequest2("http://thetvdb.com/api/GetSeries.php?seriesname=$query$&language=".Replace("$query$", System.Web.HttpUtility.UrlEncode(strFilm)) & strLang))
+        Dim dsSerie As DataSet = Xml2Ds(WebRequest2(ClsTvdb.GetSeries.Replace("$query$", System.Web.HttpUtility.UrlEncode(strFilm)) & strLang))
         If DsCheck(dsSerie, "Series", "") Then
             For Each dr As DataRow In dsSerie.Tables("Series").Rows
                 If DsCheck(dsSerie, "Series", "SeriesName") Then
