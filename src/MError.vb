@@ -19,8 +19,6 @@ Module MError
         Dim st = New StackTrace(ex, True)
         Dim sf = st.GetFrame(0)
 
-        Dim MyPrincipal = New System.Security.Principal.WindowsPrincipal(System.Security.Principal.WindowsIdentity.GetCurrent)
-        Dim Benutzer = MyPrincipal.Identity.Name.Substring(MyPrincipal.Identity.Name.IndexOf("\", StringComparison.Ordinal) + 1)
         Dim Merker = Now.ToLongDateString & ", " & Now.ToLongTimeString & vbNewLine &
                      "Source:     " & ex.Source & vbNewLine &
                      "TargetSite: " & ex.TargetSite.ToString & vbNewLine &

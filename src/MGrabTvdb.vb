@@ -20,8 +20,7 @@ Module MGrabTvdb
         loSerien_Dateien.Sort()
         loSerien_Ordner.Sort()
 
-        Dim s As New List(Of String)
-        s = loSerien_Dateien.Select(Function(x) x.Clone).Cast(Of String).ToList
+        Dim s As List(Of String) = loSerien_Dateien.ToList
         loSerien_Dateien.Clear()
         For Each f As String In s
             For Each e As String In Einst.FileExtensions
@@ -31,7 +30,7 @@ Module MGrabTvdb
             Next
         Next
 
-        s = loSerien_Ordner.Select(Function(x) x.Clone).Cast(Of String).ToList
+        s = loSerien_Ordner.ToList
         loSerien_Ordner.Clear()
         For Each Dir As String In s
             For Each f As String In loSerien_Dateien
@@ -48,7 +47,7 @@ Module MGrabTvdb
 
         ' Season folders, e.g. "<show>/Staffel 1" with "/" the system's separator, are never
         ' treated as shows.
-        loSerien_Ordner = loSerien_Ordner.ToArray.Where(Function(strDir) Not IgnoreFolder(strDir)).Where(Function(strDir) Not strDir.ToLower.Contains(Path.DirectorySeparatorChar & Einst.FolderSeason.ToLower & " ")).ToList
+        loSerien_Ordner = loSerien_Ordner.Where(Function(strDir) Not IgnoreFolder(strDir)).Where(Function(strDir) Not strDir.ToLower.Contains(Path.DirectorySeparatorChar & Einst.FolderSeason.ToLower & " ")).ToList
         ' When no subfolder holds videos, the chosen folder itself is taken as the show, unless it
         ' is a season folder.
         If loSerien_Ordner.Count = 0 AndAlso Not strFolder.ToLower.Contains(Path.DirectorySeparatorChar & Einst.FolderSeason.ToLower & " ") Then loSerien_Ordner.Add(strFolder)

@@ -2,7 +2,6 @@ Imports System.Collections.ObjectModel
 Imports System.IO
 Imports System.Text
 Imports System.Text.RegularExpressions
-Imports System.Xml
 Imports Newtonsoft.Json
 
 ''' <summary>
@@ -188,9 +187,9 @@ Module MMain
 
     Public Sub Download(ByVal strUrl As String, ByVal strFile As String)
         Try
-            ' Times out after 30000 ms and overwrites an existing file. Failures are ignored, so
-            ' callers see a missing or unchanged file.
-            My.Computer.Network.DownloadFile(strUrl, strFile, "", "", False, 30000, True)
+            ' Times out after IntTimeoutSec seconds and overwrites an existing file. Failures are
+            ' ignored, so callers see a missing or unchanged file.
+            My.Computer.Network.DownloadFile(strUrl, strFile, "", "", False, IntTimeoutSec * 1000, True)
         Catch ex As Exception
         End Try
     End Sub
@@ -264,7 +263,7 @@ Module MMain
         ' as the value of an "objects" property.
         strText = "{objects: " & strText & "}"
 
-        Return (DirectCast(JsonConvert.DeserializeXmlNode(strText), XmlNode).InnerXml)
+        Return JsonConvert.DeserializeXmlNode(strText).InnerXml
 
     End Function
 
@@ -413,7 +412,7 @@ Module MMain
                     strTextAll = Stat.Text
                 Else
                     ' The invariant "p" format turns 42.5 into "42.50 %".
-                    strTextAll = Stat.Typ & " [" & Stat.ToDo & "] [" & (Stat.Percent / 100).ToString("p", Global.System.Globalization.CultureInfo.InvariantCulture) & "] : " & Stat.Text
+                    strTextAll = Stat.Typ & " [" & Stat.ToDo & "] [" & (Stat.Percent / 100).ToString("p", Globalization.CultureInfo.InvariantCulture) & "] : " & Stat.Text
                 End If
 
                 Dim top As Integer = Console.CursorTop
@@ -455,8 +454,8 @@ Module MMain
         Dim prozentANG As Double = 0
         Dim wortANG As Integer = 0
 
-        string1 = System.Text.RegularExpressions.Regex.Replace(string1, "[^\s\w]", "")
-        string2 = System.Text.RegularExpressions.Regex.Replace(string2, "[^\s\w]", "")
+        string1 = Regex.Replace(string1, "[^\s\w]", "")
+        string2 = Regex.Replace(string2, "[^\s\w]", "")
         Dim angebot() As String
         Dim suchwort() As String
         angebot = Split(string1.Trim.ToUpper, " ")

@@ -325,8 +325,7 @@ Friend Module mFile_MKV_Tags
     ''' as empty text.
     ''' </summary>
     Private Sub TrueImageStdOutputHandler(sender As Object, e As DataReceivedEventArgs)
-        Dim strTemp As String = e.Data
-        Protokoll($"Output:    {strTemp}")
+        Protokoll($"Output:    {e.Data}")
         Application.DoEvents()
     End Sub
     ''' <summary>

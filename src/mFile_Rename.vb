@@ -99,9 +99,7 @@ Module mFile_Rename
                                 cRenamed = True
                             End If
                             Try
-                                Dim dirOld As String = sfile
-                                Dim dirNew2 As String = Path.Combine(sFolder, CheckFileFolder(dirNew & sRest))
-                                File.Move(dirOld, dirNew2)
+                                File.Move(sfile, Path.Combine(sFolder, CheckFileFolder(dirNew & sRest)))
                             Catch ex As Exception
                             End Try
                         End If
