@@ -312,10 +312,10 @@ Module MGrabTmdb
                     If dt.Rows.Count = 1 Then
                         Dim dsTmp As DataSet = Xml2Ds(JSon2Xml(WebRequest2(ClsTmdb.MovieInfo.Replace("$id$", DrGetValue(dr, "id")).Replace("$LANG$", strLang))))
 
-                        For Each tablename As DataTable In If(dsTmp, New DataSet).Tables
-                            Select Case tablename.TableName.ToLower
+                        For Each dtDetails As DataTable In If(dsTmp, New DataSet).Tables
+                            Select Case dtDetails.TableName.ToLower
                                 Case "objects"
-                                    If Vergleichen(DtGetValue(tablename, "title", 0), fm.Titel) > 75 Or Vergleichen(DtGetValue(tablename, "original_title", 0), fm.Titel) > 75 Then
+                                    If Vergleichen(DtGetValue(dtDetails, "title", 0), fm.Titel) > 75 Or Vergleichen(DtGetValue(dtDetails, "original_title", 0), fm.Titel) > 75 Then
                                         fm = tmdb_GetMovieInfos(strId, strLang, dsTmp)
                                         Exit For
                                     End If
@@ -426,11 +426,11 @@ Module MGrabTmdb
                     '#Region "Crew"
                     fm.Crew.Clear()
                     For Each dr As DataRow In dt.Rows
-                        Dim Darsteller As New CCrew
-                        Darsteller.Job = DrGetValue(dr, "department")
-                        Darsteller.Name = DrGetValue(dr, "name")
-                        If DrGetValue(dr, "profile_path") <> "" Then Darsteller.Profil = "http://image.tmdb.org/t/p/original" & DrGetValue(dr, "profile_path")
-                        fm.Crew.Add(Darsteller)
+                        Dim CrewMember As New CCrew
+                        CrewMember.Job = DrGetValue(dr, "department")
+                        CrewMember.Name = DrGetValue(dr, "name")
+                        If DrGetValue(dr, "profile_path") <> "" Then CrewMember.Profil = "http://image.tmdb.org/t/p/original" & DrGetValue(dr, "profile_path")
+                        fm.Crew.Add(CrewMember)
                     Next
                     '#End Region
                 Case "countries"
@@ -572,8 +572,8 @@ Module MGrabTmdb
         strFilm = RemoveParts(strFilm, "[", "]")
         fm.Jahr = 0
         fm.Titel = strFilm
-        For Each strStr As String In Einst.FileIgnoreStrings.Split("|"c)
-            fm.Titel = Regex.Replace(fm.Titel, strStr, "", RegexOptions.IgnoreCase)
+        For Each strIgnore As String In Einst.FileIgnoreStrings.Split("|"c)
+            fm.Titel = Regex.Replace(fm.Titel, strIgnore, "", RegexOptions.IgnoreCase)
         Next
 
         fm.Titel = fm.Titel.Replace(".", " ").Trim

@@ -114,7 +114,7 @@ Module MGrabTvdb
 
         Dim se As New CSeasonEpisode
         se.MediaInfo = New CMediaInfo
-        Dim aktors = New List(Of CCast)
+        Dim actors = New List(Of CCast)
 
         Status("Get Show-Infos...", True)
         strTemp = Path.GetTempFileName
@@ -138,7 +138,7 @@ Module MGrabTvdb
                 ac.Name = DrGetValue(dre, "Name")
                 ac.Character = DrGetValue(dre, "Role")
                 If DrGetValue(dre, "Image") <> "" Then ac.Profil = "http://thetvdb.com/banners/" & DrGetValue(dre, "Image")
-                aktors.Add(ac)
+                actors.Add(ac)
             Next
         End If
 
@@ -160,7 +160,7 @@ Module MGrabTvdb
                 se.Rating = DrGetValue(dr, "Rating")
                 ' Thousands separators are removed, so "1,234" becomes "1234".
                 se.Votes = DrGetValue(dr, "RatingCount").Replace(",", "")
-                se.Actor = aktors
+                se.Actor = actors
                 'Sammle Infos von IMDB
                 If useImdb Then
                     Dim jds As DataSet = Xml2Ds(JSon2Xml(WebRequest2("http://www.omdbapi.com/?i=" & se.IdImdb)))
@@ -338,7 +338,7 @@ Module MGrabTvdb
                                         se2.PlayCount = DsGetValue(ds, "episodedetails", "PlayCount", 0)
                                         se2.Watched = DsGetValue(ds, "episodedetails", "Watched", 0)
                                     End If
-                                    se2.Actor = aktors
+                                    se2.Actor = actors
                                     ' Media info is only read when the .nfo will be rewritten
                                     ' below, because reading it is what the .nfo needs.
                                     If Not File.Exists(strPath) Or doRefresh.NFO Then

@@ -57,7 +57,7 @@ Module MMain
         ' Fehlerbehandlung
         AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf MError.Fehlerbehandlung
 
-        Dim MyMain As Boolean = True
+        Dim bolShowHelp As Boolean = True
 
         GetCli("--Type:", SCli.Type)
         GetCli("--Folder:", SCli.Folder)
@@ -111,7 +111,7 @@ Module MMain
                 Case "tmdb"
                     Stat.Typ = "TMDB"
                     GetMovies(SCli.Folder, Einst.Language)
-                    MyMain = False
+                    bolShowHelp = False
 
                 Case "tvdb"
                     Stat.Typ = "TVDB"
@@ -123,14 +123,14 @@ Module MMain
                     End If
 
                     GetSeries(SCli.Folder, Einst.Language, Einst.UseIMDB)
-                    MyMain = False
+                    bolShowHelp = False
             End Select
 
         End If
 
         ' Help is shown only when the folder is empty or doesn't exist, or when the type is
         ' neither TMDB nor TVDB.
-        If MyMain Then
+        If bolShowHelp Then
             Status("")
             Status("Dieses Programm erzeugt .nfo-Dateien aus Filmen und TV-Serien. Die Informationen")
             Status("werden über die Webseiten The Movie Database, TheTVDB und IMDB ermittelt.")

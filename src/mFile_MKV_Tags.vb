@@ -157,9 +157,9 @@ Friend Module mFile_MKV_Tags
         Dim att As List(Of String) = SetMKVTag_Identify(strMKVFile)
 
         ' Captured before any edit so they can be put back when TaggingKeepFileDate is on.
-        Dim tme_1 As DateTime = System.IO.File.GetCreationTime(strMKVFile)
-        Dim tme_2 As DateTime = System.IO.File.GetLastAccessTime(strMKVFile)
-        Dim tme_3 As DateTime = System.IO.File.GetLastWriteTime(strMKVFile)
+        Dim dtCreationTime As DateTime = System.IO.File.GetCreationTime(strMKVFile)
+        Dim dtLastAccessTime As DateTime = System.IO.File.GetLastAccessTime(strMKVFile)
+        Dim dtLastWriteTime As DateTime = System.IO.File.GetLastWriteTime(strMKVFile)
 
         Dim txt As String = ""
         If MKVTag.Season <> "" AndAlso MKVTag.Episode <> "" Then
@@ -257,9 +257,9 @@ Friend Module mFile_MKV_Tags
                 ' Gives the tool a short pause before the file times are overwritten.
                 Threading.Thread.Sleep(100)
                 Try
-                    System.IO.File.SetCreationTime(strMKVFile, tme_1)
-                    System.IO.File.SetLastAccessTime(strMKVFile, tme_2)
-                    System.IO.File.SetLastWriteTime(strMKVFile, tme_3)
+                    System.IO.File.SetCreationTime(strMKVFile, dtCreationTime)
+                    System.IO.File.SetLastAccessTime(strMKVFile, dtLastAccessTime)
+                    System.IO.File.SetLastWriteTime(strMKVFile, dtLastWriteTime)
                 Catch ex As Exception
 
                 End Try

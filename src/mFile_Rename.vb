@@ -8,15 +8,15 @@ Module mFile_Rename
     ''' .nfo exists, the pattern comes out empty, or the file could not be moved.
     ''' </summary>
     Public Function Rename(strFile As String, strSchema As String) As String
-        Dim tF As String = strFile
-        If Not einst.RenameFiles Then
-            tF = strFile
+        Dim strReturn As String = strFile
+        If Not Einst.RenameFiles Then
+            strReturn = strFile
         Else
-            Dim cRenamed As Boolean = False
+            Dim bolRenamed As Boolean = False
             Dim sFolder As String = Path.GetDirectoryName(strFile)
             Dim sNFO As String = Path.Combine(sFolder, Path.GetFileNameWithoutExtension(strFile) & ".nfo")
             If Not File.Exists(sNFO) Then
-                tF = strFile
+                strReturn = strFile
             Else
                 Dim nDS As DataSet = Xml2Ds(My.Computer.FileSystem.ReadAllText(sNFO))
                 Dim dirNew As String = ""
@@ -54,7 +54,7 @@ Module mFile_Rename
                                     ' two digits widens the pad, later rows keep that width, e.g.
                                     ' "123" gives "000".
                                     If CStr(eRow.Item(colName)).Length > 2 Then ePre = New String("0"c, CStr(eRow.Item(colName)).Length)
-                                    colValue &= einst.RenameTvShowEpisodeChar & Format(CInt(eRow.Item(colName)), ePre)
+                                    colValue &= Einst.RenameTvShowEpisodeChar & Format(CInt(eRow.Item(colName)), ePre)
                                 Next
                                 ' Drops the first character, the separator added before the first
                                 ' episode.
@@ -67,11 +67,11 @@ Module mFile_Rename
                             End If
                             dirNew = Regex.Replace(dirNew, "{" & colName & "}", colValue, RegexOptions.IgnoreCase)
                         Next nCol
-                        dirNew = Regex.Replace(dirNew, "{Folder_Season}", einst.FolderSeason, RegexOptions.IgnoreCase)
+                        dirNew = Regex.Replace(dirNew, "{Folder_Season}", Einst.FolderSeason, RegexOptions.IgnoreCase)
                         dirNew = CheckFileFolder(dirNew)
                 End Select
                 If dirNew = "" Then
-                    tF = strFile
+                    strReturn = strFile
                 Else
                     ' Undoes the XML escape of ampersands before the value becomes a path.
                     dirNew = dirNew.Replace("&amp;", "&")
@@ -85,7 +85,7 @@ Module mFile_Rename
                     Else
                         dirNew = CheckFileFolder(dirNew)
                     End If
-                    tF = Path.Combine(sFolder, dirNew & Path.GetExtension(strFile))
+                    strReturn = Path.Combine(sFolder, dirNew & Path.GetExtension(strFile))
                     For Each sfile As String In Directory.GetFiles(sFolder, Path.GetFileNameWithoutExtension(strFile) & ".*")
                         ' What follows the old name is kept, e.g. "Film.de.srt" becomes
                         ' "<new>.de.srt".
@@ -93,10 +93,10 @@ Module mFile_Rename
                         ' Existing targets are skipped, never overwritten; move errors are
                         ' ignored.
                         If Not File.Exists(Path.Combine(sFolder, dirNew & sRest)) Then
-                            If Not cRenamed Then
-                                stat.ToDo = "RENAMING"
+                            If Not bolRenamed Then
+                                Stat.ToDo = "RENAMING"
                                 Status("Renaming files...", False)
-                                cRenamed = True
+                                bolRenamed = True
                             End If
                             Try
                                 File.Move(sfile, Path.Combine(sFolder, CheckFileFolder(dirNew & sRest)))
@@ -105,19 +105,19 @@ Module mFile_Rename
                         End If
                     Next
                     ' A file that could not be moved keeps its old path.
-                    If File.Exists(strFile) Then tF = strFile
+                    If File.Exists(strFile) Then strReturn = strFile
                     ' The folder is moved only when the target does not exist yet.
                     If sSubFolder <> "" AndAlso Not Directory.Exists(sSubFolder) Then
                         Try
                             Directory.Move(sFolder, sSubFolder)
-                            tF = Path.Combine(sSubFolder, Path.GetFileName(tF))
+                            strReturn = Path.Combine(sSubFolder, Path.GetFileName(strReturn))
                         Catch ex As Exception
                         End Try
                     End If
                 End If
             End If
         End If
-        Return tF
+        Return strReturn
     End Function
 
 End Module

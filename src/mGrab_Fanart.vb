@@ -113,13 +113,13 @@ Module mGrab_Fanart
     End Function
 
     Public Function FanartExist(strDir As String) As Boolean
-        Dim bol1 As Boolean = False
+        Dim bolExist As Boolean = False
 
-        If Not Einst.ImageClearArt And Not Einst.ImageClearLogo And Not Einst.ImageMovieDisc Then bol1 = True
-        If Einst.ImageClearArt AndAlso IO.File.Exists(IO.Path.Combine(strDir, "clearart.png")) Then bol1 = True
-        If Einst.ImageClearLogo AndAlso IO.File.Exists(IO.Path.Combine(strDir, "clearlogo.png")) Then bol1 = True
-        If Einst.ImageMovieDisc AndAlso IO.File.Exists(IO.Path.Combine(strDir, "disc.png")) Then bol1 = True
-        Return bol1
+        If Not Einst.ImageClearArt And Not Einst.ImageClearLogo And Not Einst.ImageMovieDisc Then bolExist = True
+        If Einst.ImageClearArt AndAlso IO.File.Exists(IO.Path.Combine(strDir, "clearart.png")) Then bolExist = True
+        If Einst.ImageClearLogo AndAlso IO.File.Exists(IO.Path.Combine(strDir, "clearlogo.png")) Then bolExist = True
+        If Einst.ImageMovieDisc AndAlso IO.File.Exists(IO.Path.Combine(strDir, "disc.png")) Then bolExist = True
+        Return bolExist
     End Function
 
 End Module

@@ -213,7 +213,7 @@ Module mMKV_Tags
         Dim strTagFile As String = strMKVFile.Substring(0, strMKVFile.Length - 3) & "xml"
         My.Computer.FileSystem.WriteAllText(strTagFile, MKVPropTag, False, System.Text.Encoding.UTF8)
 
-        Dim strXMLFilePath As String
+        Dim strExtension As String
         ' Attachments already in the file are removed from the lists unless the refresh option
         ' covers their kind, so they are not added a second time.
         If SCli.Tag_Remove = False Then
@@ -271,10 +271,10 @@ Module mMKV_Tags
             If boolTagWritten = False Then Status("Write MKV-Tags...", True) : boolTagWritten = True
             strCMD = """" & strMKVFile & """"
             For Each strAttFile As String In MKVTag.Files_Episode
-                strXMLFilePath = Path.GetExtension(strAttFile).ToLower
+                strExtension = Path.GetExtension(strAttFile).ToLower
                 ' An entry is attached only if the setting for its kind is on; any other extension
                 ' is skipped.
-                Select Case strXMLFilePath
+                Select Case strExtension
                     Case ".nfo"
                         If Einst.TaggingSaveNFO = True Then strCMD &= " --add-attachment """ & strAttFile & """"
                     Case ".png", ".jpg", ".jpeg"
@@ -291,8 +291,8 @@ Module mMKV_Tags
             If boolTagWritten = False Then Status("Write MKV-Tags...", True) : boolTagWritten = True
             strCMD = """" & strMKVFile & """"
             For Each strAttFile As String In MKVTag.Files_Movie
-                strXMLFilePath = Path.GetExtension(strAttFile).ToLower
-                Select Case strXMLFilePath
+                strExtension = Path.GetExtension(strAttFile).ToLower
+                Select Case strExtension
                     Case ".nfo"
                         If Einst.TaggingSaveNFO = True Then strCMD &= " --add-attachment """ & strAttFile & """"
                     Case ".png", ".jpg", ".jpeg"
@@ -388,27 +388,27 @@ Module mMKV_Tags
             Return strReturn
         End Try
 
-        Dim line As String = Process.StandardOutput.ReadToEnd()
+        Dim strOutput As String = Process.StandardOutput.ReadToEnd()
         Process.WaitForExit()
         Process.Close()
         ' Output is lowercased, so the returned names are lowercase; CRs are removed so CRLF and
         ' LF output split the same way.
-        Dim s As String() = line.Replace(vbCr, "").ToLower.Split(vbLf(0))
+        Dim s As String() = strOutput.Replace(vbCr, "").ToLower.Split(vbLf(0))
         For Each l As String In s
             Select Case True
                 Case l.ToLower.StartsWith("attachment id")
-                    Dim m As Integer = 0
+                    Dim size As Integer = 0
                     ' Parses an English line such as "attachment id 1: type 'image/jpeg', size
                     ' 12345 bytes, file name 'poster.jpg'" into "\poster.jpg|12345"; 7 and 13 are
                     ' the lengths of ", size " and ", file name '".
                     l = l.Substring(l.IndexOf(", size ") + 7)
-                    m = CInt(l.Substring(0, l.IndexOf(" ")).Trim)
+                    size = CInt(l.Substring(0, l.IndexOf(" ")).Trim)
                     l = l.Substring(l.IndexOf(", file name '") + 13)
                     l = l.Substring(0, l.IndexOf("'"))
                     ' The leading backslash makes RemoveListOf match whole file names at a path
                     ' separator, so "\poster.jpg" matches "c:\show\poster.jpg" but not
                     ' "c:\show\season01-poster.jpg".
-                    strReturn.Add("\" & l & "|" & m.ToString)
+                    strReturn.Add("\" & l & "|" & size.ToString)
                 Case l.ToLower.StartsWith("global tags")
                     strReturn.Add(l)
             End Select
