@@ -101,7 +101,7 @@ Friend Module mFile_MKV_Tags
         txt &= "    <Simple>" & vbNewLine
         txt &= SetXml(6, "Name", Segment.ToString.ToUpper, False)
         Select Case typ
-            Case mFile_MKV_Tags.eType.Season, mFile_MKV_Tags.eType.Episode
+            Case eType.Season, eType.Episode
                 Dim m As CSeasonEpisode = CType(var, CSeasonEpisode)
                 Select Case Segment
                     Case eSegment.TITLE

@@ -1,4 +1,4 @@
-''' <summary>The help and settings jobs.</summary>
+''' <summary>The help text and the settings.</summary>
 Public Class StartTests
 
     <Fact>
