@@ -75,15 +75,11 @@ Module MGrabTvdb
                 If Not File.Exists(Path.Combine(TvFolder, "tvshow.nfo")) Then
                     TvSerie.Id = TVDB_GetID(TvSerie.Name, TvSerie.Language)
                 Else
-                    ' An existing tvshow.nfo supplies the id. Val gives 0 for a non-numeric id,
-                    ' which falls back to a name search, as a missing id does.
+                    ' An existing tvshow.nfo supplies the id. DsGetValue gives "" for a missing id
+                    ' and Val 0 for that or a non-numeric one, which falls back to a name search.
                     Dim ds As DataSet = Xml2Ds(My.Computer.FileSystem.ReadAllText(Path.Combine(TvFolder, "tvshow.nfo")))
-                    If DsCheck(ds, "tvshow", "id") Then
-                        TvSerie.Id = Val(ds.Tables("tvshow").Rows(0)("id"))
-                        If TvSerie.Id = 0 Then TvSerie.Id = TVDB_GetID(TvSerie.Name, TvSerie.Language)
-                    Else
-                        TvSerie.Id = TVDB_GetID(TvSerie.Name, TvSerie.Language)
-                    End If
+                    TvSerie.Id = Val(DsGetValue(ds, "tvshow", "id"))
+                    If TvSerie.Id = 0 Then TvSerie.Id = TVDB_GetID(TvSerie.Name, TvSerie.Language)
                 End If
 
                 ' An id of 0 means no show was found, so nothing is written for this folder.
