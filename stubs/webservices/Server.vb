@@ -61,9 +61,11 @@ Public Module Server
                 Dim type As String = "application/json"
                 Dim body As Byte() = Answer(New Uri(url), status, type)
                 Log(head(0).Split(" "c)(0) & " " & url & " -> " & status)
+                ' Mono reads Proxy-Connection, not Connection, on a request through a proxy; without
+                ' it Mono sends the next request on this closed connection, and that request fails.
                 Dim header As String = "HTTP/1.1 " & status & If(status = 200, " OK", " Not Found") & vbCrLf &
                     "Content-Type: " & type & vbCrLf & "Content-Length: " & body.Length & vbCrLf &
-                    "Connection: close" & vbCrLf & vbCrLf
+                    "Connection: close" & vbCrLf & "Proxy-Connection: close" & vbCrLf & vbCrLf
                 Dim bytes As Byte() = Encoding.ASCII.GetBytes(header)
                 stream.Write(bytes, 0, bytes.Length)
                 stream.Write(body, 0, body.Length)
